@@ -540,6 +540,32 @@ Module Deactivate
 
     End Function
 
+    ''' <summary>
+    ''' Finishes the standalone revocation of the licence held in License: the server's revocation
+    ''' request for it (the one still pending, or a new one) gives the RID and permission ticket,
+    ''' the local revocation produces the revocation ticket, and the upload completes it. True only
+    ''' when the upload is accepted.
+    ''' </summary>
+    Public Function CompleteRevocation() As Boolean
+        If ActLicenseType <> "Standalone" Then Return False
+        Try
+            Dim xmlDoc As Xml.XmlDocument = emsWrapper.createRevocationRequest(token, License, "")
+            Dim RID As String = readXMLNode(xmlDoc, "rid")
+            If RID.Equals("") Then Return False
+            Dim permissionTicket As Byte()
+            If readXMLNode(xmlDoc, "stat").Equals("ok") Then
+                permissionTicket = getByteArrayFromString(readXMLNode(xmlDoc, "permissionTicket"))
+            Else
+                permissionTicket = getPermissionTicketByRID(RID)
+            End If
+            Dim revocationTicket(7000) As Byte
+            Return performRevocation(permissionTicket, revocationTicket) AndAlso uploadRevocation(RID, revocationTicket)
+        Catch ex As EMSException
+            ' Nothing pending for this key: the server's refusal is not reported.
+            Return False
+        End Try
+    End Function
+
     Public Function ConfirmAndRecredit(ByVal LineItemId As String, ByVal RID As String, ByVal quantity As Integer) As Boolean
     End Function
 

@@ -491,7 +491,7 @@ Module Util
     ''' tag anywhere in the document. It returns "" when there is none, so callers can't tell a
     ''' missing element from an empty one.
     ''' </summary>
-    Public Function readXMLNode(ByVal xmlDoc As System.Xml.XmlDocument, ByVal nodeName As String, ByVal getXML As Boolean) As String
+    Public Function readXMLNode(ByVal xmlDoc As System.Xml.XmlDocument, ByVal nodeName As String, Optional ByVal getXML As Boolean = False) As String
         Dim xmlNode As System.Xml.XmlNodeList
         xmlNode = xmlDoc.GetElementsByTagName(nodeName)
         If xmlNode.Count > 0 Then
