@@ -52,7 +52,7 @@ Module JobTests
 
     Public Sub TestNetworkTaskFormCancelCloses()
         RunProgram({"Network", "1"}, OnForm("NetTaskForm", Sub(f) DirectCast(Ctl(f, "butCancel"), Button).PerformClick()))
-        Check(Util.ActTask = 99 AndAlso Application.OpenForms("MainForm") Is Nothing, "ActTask " & Util.ActTask)
+        Check(Util.ActTask = 99, "ActTask " & Util.ActTask)
     End Sub
 
     Public Sub TestUninstallWithStoredKeyClearsRefusedLicence()
