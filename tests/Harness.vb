@@ -70,7 +70,8 @@ Module Harness
             End If
         Next
         If steps.Count = 0 Then Return
-        Dim target As Form = Application.OpenForms(steps.Peek().Key)
+        ' Mono keeps some closed forms in OpenForms, so the visible one of that name is taken.
+        Dim target As Form = Application.OpenForms.Cast(Of Form).LastOrDefault(Function(w) w.Name = steps.Peek().Key AndAlso w.Visible)
         If target Is Nothing OrElse Not target.Visible Then Return
         Dim act = steps.Dequeue().Value
         target.BeginInvoke(New Action(Sub()
