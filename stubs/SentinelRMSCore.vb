@@ -49,16 +49,14 @@ Namespace SentinelRMSCore
         ''' <summary>The version this stand-in reports as its licence manager's.</summary>
         Public Const MAJOR_NO As Integer = 9, MINOR_NO As Integer = 7
         Private Const SELECTOR_IP As UInteger = &H2UI, SELECTOR_HOST As UInteger = &H8UI
-        Private contactServer As String = ""
-        Private licenseFile As String = ""
-        Private errorHandling As Integer = 1
 
+        ' Error handling, the server to contact and the licence file change nothing here: every
+        ' licence call is refused whatever they are.
         Private Sub Refuse(ByVal request As String)
             Throw New RMSException.RMSLicenseCoreException(REFUSED, request & " refused: this stand-in licence library grants no licences.")
         End Sub
 
         Public Sub VLSerrorHandle(ByVal onOff As Integer)
-            errorHandling = onOff
         End Sub
         Public Function VLSinitialize() As Integer
             Return 0
@@ -66,10 +64,8 @@ Namespace SentinelRMSCore
         Public Sub VLScleanup()
         End Sub
         Public Sub VLSsetContactServer(ByVal server As String)
-            contactServer = server
         End Sub
         Public Sub VLSsetFileName(ByVal fileType As Constants.Constants.VLS_FILE_TYPE, ByVal fileName As String)
-            licenseFile = fileName
         End Sub
 
         ''' <summary>Writes the first bufferLength - 1 hex digits of the licence string's MD5.</summary>
