@@ -77,4 +77,55 @@ Module JobTests
             End Sub))
         Check(File.ReadAllText(logFile).Contains("Key: CMD-KEY"), "refusal not logged")
     End Sub
+
+    ''' <summary>Mono's RefreshSection keeps the settings it read first, where a new run of the
+    ''' program reads the file anew; dropping Mono's cached configuration does the same here.</summary>
+    Private Sub ReloadSettings()
+        Dim system = GetType(Configuration.ConfigurationManager).GetField("configSystem", Reflection.BindingFlags.Static Or Reflection.BindingFlags.NonPublic).GetValue(Nothing)
+        system.GetType().GetField("cfg", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).SetValue(system, Nothing)
+    End Sub
+
+    Public Sub TestNetworkDeactivateRefusesStoredKeys()
+        Util.ActLicenseType = "Network" : Util.fromUninstall = False
+        Util.addKeyInConfig("EID", "NET-1") : Util.addKeyInConfig("EID", "NET-2")
+        ReloadSettings()
+        RunProgram({"Network", "1"}, OnForm("NetTaskForm", Sub(f)
+                DirectCast(Ctl(f, "butDeactivate"), RadioButton).Checked = True
+                DirectCast(Ctl(f, "butOK"), Button).PerformClick()
+            End Sub))
+        Util.removeKeyInConfig("EID1") : Util.removeKeyInConfig("EID2")
+        ReloadSettings()
+        Check(Util.ActTask = 2, "ActTask " & Util.ActTask)
+        Check(Shown.Count = 3 AndAlso Shown(0).Contains("Error-code: 621") AndAlso Shown(1).Contains("Error-code: 621") AndAlso
+              Shown(2).Contains("No Activation Key found"), ShownText())
+    End Sub
+
+    Public Sub TestNetworkRenewShowsServerLicences()
+        RunProgram({"Network", "1"},
+            OnForm("NetTaskForm", Sub(f)
+                DirectCast(Ctl(f, "butRenew"), RadioButton).Checked = True
+                DirectCast(Ctl(f, "butOK"), Button).PerformClick()
+            End Sub),
+            OnForm("NetLicensesForm", Sub(f)
+                Check(ShownText().Contains("No Activation Key found"), ShownText())
+                Check(f.Text = "Renew Licenses on Server", f.Text)
+                Check(Ctl(f, "GroupBox1").Text = "Server - " & Net.Dns.GetHostName(), Ctl(f, "GroupBox1").Text)
+                DirectCast(Ctl(f, "butCancel"), Button).PerformClick()
+            End Sub))
+        Check(Util.ActTask = 3 AndAlso Util.FormCancelled, "ActTask " & Util.ActTask)
+    End Sub
+
+    Public Sub TestInstallKeyIsCheckedAndRefused()
+        File.Delete(licenceFile)
+        File.Delete(logFile)
+        RunProgram({"Standalone", "4"}, OnForm("MainForm", Sub(f)
+                Check(Util.fromInstall AndAlso Util.ActTask = 1 AndAlso Ctl(f, "textBoxEid").Visible, "key entry is not shown")
+                Ctl(f, "textBoxEid").Text = "INST-KEY"
+                DirectCast(Ctl(f, "btnActivation"), Button).PerformClick()
+                Check(Not Util.serverNotFound AndAlso ShownText().Contains("Error-code: 621"), "refusal not shown: " & ShownText())
+                Check(f.Visible AndAlso Ctl(f, "btnActivation").Visible AndAlso Ctl(f, "textBoxEid").Text = "", "form did not stay open for another key")
+                f.Close()
+            End Sub))
+        Check(File.ReadAllText(logFile).Contains("Key: INST-KEY"), "refusal not logged")
+    End Sub
 End Module
