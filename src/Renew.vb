@@ -127,6 +127,10 @@ Module Renew
             addCustomAttributeValues(token, CInt(sid))
 
             License = readXMLNode(newStuff3, "licenseString", False)
+            ' Without a renewed licence string the old licence file is kept.
+            If License = "" Then
+                Return False
+            End If
 
             'Delete old licenses
             GetLicenseStoragePath()
@@ -306,11 +310,17 @@ Module Renew
             ' chosen in the form.
             newStuff3 = emsWrapper.getRenewedLicense(token, oneActivation.activationID)
             License = readXMLNode(newStuff3, "licenseString", False)
+            ' Without a renewed licence string the previous licence stays on the server.
+            If License = "" Then
+                Return False
+            End If
 
             'Delete the previous license
             deleteNetLicense(oneEntitlement, oneActivation)
             'Add the license for this activation
             If AddNetworkLicense(License) = False Then
+                ' The previous licence is put back, so the server is not left without one.
+                AddNetworkLicense(oneActivation.licenseString)
                 Return False
             End If
             'Read the machine related information from the host machine
