@@ -137,7 +137,15 @@ Public Class NetLicensesForm
 
     End Sub
     Private Sub NetworkForm_FormClosing(sender As Object, e As FormClosingEventArgs) Handles Me.FormClosing
-        ' Forwards to the matching button handler only when the sender is one of the two buttons.
+        ' Any close but OK's, the window's close button included, drops the choices as Cancel does.
+        If Me.DialogResult <> DialogResult.OK Then
+            For i = 0 To DataGridView1.RowCount - 1
+                Activations(i + 1).Revoke = False
+                Activations(i + 1).Renew = False
+            Next
+            FormCancelled = True
+        End If
+        ' Sender is the form itself, so neither button branch below runs.
         If sender Is butCancel Then
             butCancel_Click(butCancel, New System.EventArgs)
         ElseIf sender Is butOK Then
@@ -162,7 +170,10 @@ Public Class NetLicensesForm
         End If
         ' The dialog closes only if the feature/version grouping rule passes; otherwise it stays
         ' open with OK disabled.
-        If FeatureVersionCheck() Then Me.Close()
+        If FeatureVersionCheck() Then
+            Me.DialogResult = DialogResult.OK
+            Me.Close()
+        End If
     End Sub
 
     Private Sub butCancel_Click(sender As Object, e As EventArgs) Handles butCancel.Click

@@ -69,7 +69,11 @@ Module Harness
                 Return
             End If
         Next
-        If steps.Count = 0 Then Return
+        If steps.Count = 0 Then
+            ' After a failed step, a form that still opens is closed so that the run ends.
+            If stepError IsNot Nothing Then Application.OpenForms.Cast(Of Form).Where(Function(w) w.Visible).ToList().ForEach(Sub(w) w.Close())
+            Return
+        End If
         ' Mono keeps some closed forms in OpenForms, so the visible one of that name is taken.
         Dim target As Form = Application.OpenForms.Cast(Of Form).LastOrDefault(Function(w) w.Name = steps.Peek().Key AndAlso w.Visible)
         If target Is Nothing OrElse Not target.Visible Then Return

@@ -101,11 +101,11 @@ Module JobTests
     End Sub
 
     Public Sub TestNetworkRenewShowsServerLicences()
-        RunProgram({"Network", "1"},
-            OnForm("NetTaskForm", Sub(f)
+        Dim chooseRenew = OnForm("NetTaskForm", Sub(f)
                 DirectCast(Ctl(f, "butRenew"), RadioButton).Checked = True
                 DirectCast(Ctl(f, "butOK"), Button).PerformClick()
-            End Sub),
+            End Sub)
+        RunProgram({"Network", "1"}, chooseRenew,
             OnForm("NetLicensesForm", Sub(f)
                 Check(ShownText().Contains("No Activation Key found"), ShownText())
                 Check(f.Text = "Renew Licenses on Server", f.Text)
@@ -113,6 +113,12 @@ Module JobTests
                 DirectCast(Ctl(f, "butCancel"), Button).PerformClick()
             End Sub))
         Check(Util.ActTask = 3 AndAlso Util.FormCancelled, "ActTask " & Util.ActTask)
+        ' The window's close button drops the choices as Cancel does, so no renewal follows.
+        RunProgram({"Network", "1"}, chooseRenew, OnForm("NetLicensesForm", Sub(f)
+                f.Close()
+                Check(Util.FormCancelled, "closing the window did not cancel")
+            End Sub))
+        Check(Util.ActTask = 3, "renewals went on after the window was closed: ActTask " & Util.ActTask)
     End Sub
 
     Public Sub TestInstallKeyIsCheckedAndRefused()
