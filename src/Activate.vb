@@ -155,7 +155,7 @@ Module Activate
                                 actn.SelectSingleNode("quantity").InnerText = quantityChosen
                             Else
                                 'If it is a DMO Activation in which User already knows the number of licenses then don't open the Network Form
-                                If ActTask = 7 Then
+                                If ActTask = eAction.DeactivateActivate Then
                                     quantityChosen = oneEntitlement.quantity
                                     actn.SelectSingleNode("quantity").InnerText = quantityChosen
                                 Else
@@ -406,7 +406,7 @@ Module Activate
         RenewActivate = False
         If RenewLicense() Then
             If DoActivation(EID) Then
-                ActTask = 1
+                ActTask = eAction.Activate
                 RenewActivate = True
             End If
         End If

@@ -59,7 +59,7 @@ Module Deactivate
             ' When errorCode is 141 and ActTask is 2, the stored licence file and the EID
             ' configuration entry are kept. In every other case both are removed, even if the
             ' revocation failed.
-            If errorCode = 141 And ActTask = 2 Then
+            If errorCode = 141 And ActTask = eAction.Revoke Then
 
             Else
                 ' LicStoragePath is filled by GetLicenseStoragePath, so this call must come before
@@ -377,7 +377,7 @@ Module Deactivate
 
             ' For any task other than 7, deleteNetLicense runs before revocation, and its failure
             ' stops the revocation.
-            If ActTask <> 7 Then
+            If ActTask <> eAction.DeactivateActivate Then
                 If deleteNetLicense(oneEntitlement, oneActivation) = False Then
                     Return False
                 End If

@@ -54,11 +54,11 @@ Public Class MainForm
             ' These flags come from the task code as received, before DetermineTask runs;
             ' Activation_Click reads fromInstall to decide whether to probe the license server
             ' first.
-            If Util.ActTask = 4 Then
+            If Util.ActTask = Util.eAction.InstallActivate Then
                 Util.fromInstall = True
-            ElseIf Util.ActTask = 5 Then
+            ElseIf Util.ActTask = Util.eAction.UnInstallDeactivate Then
                 Util.fromUninstall = True
-            ElseIf Util.ActTask = 6 Then
+            ElseIf Util.ActTask = Util.eAction.EIDFromCommandLine Then
                 Util.fromCommandLine = True
             End If
 
@@ -74,11 +74,11 @@ Public Class MainForm
             Select Case Util.ActTask
                 ' For install and uninstall, Load returns and leaves the form waiting for the
                 ' user.
-                Case 4
+                Case Util.eAction.InstallActivate
                     Exit Sub
-                Case 5
+                Case Util.eAction.UnInstallDeactivate
                     Exit Sub
-                Case 1
+                Case Util.eAction.Activate
                     pnlMessage.Visible = False
                     btnCloseSA.Visible = False
                     btnNext.Visible = False
@@ -88,12 +88,12 @@ Public Class MainForm
                 ' Command-line run: the key that was passed in is activated at once by calling the
                 ' click handler directly, and that handler makes the form visible again at its
                 ' end.
-                Case 6
+                Case Util.eAction.EIDFromCommandLine
                     Me.Visible = False
                     textBoxEid.Text = Util.EID
                     Activation_Click(btnActivation, New System.EventArgs())
                     Exit Sub
-                Case 2
+                Case Util.eAction.Revoke
                     ' Deactivation and renewal failures are reported only for standalone licenses;
                     ' either way the form then closes.
                     If Not EMSAct.Deactivate.RevokeTool() Then
@@ -103,7 +103,7 @@ Public Class MainForm
                     End If
                     CloseMe()
                     Exit Sub
-                Case 3
+                Case Util.eAction.Renew
                     If (Not Renew.RenewLicense()) Then
                         If Util.ActLicenseType = "Standalone" Then
                             MessageBox.Show("Unable to Renew the license!", "License Renewal", MessageBoxButtons.OK, MessageBoxIcon.Error)
@@ -111,7 +111,7 @@ Public Class MainForm
                     End If
                     CloseMe()
                     Exit Sub
-                Case 99
+                Case Util.eAction.DoNothing
                     CloseMe()
                     Exit Sub
             End Select
@@ -156,21 +156,21 @@ Public Class MainForm
             ' fails the user sees the locking code the key is already bound to. Code 657 routes to
             ' RenewActivate instead.
             If Util.errorCode = 831 Then
-                Util.ActTask = 7
+                Util.ActTask = Util.eAction.DeactivateActivate
             End If
             If Util.errorCode = 657 Then
-                Util.ActTask = 8
+                Util.ActTask = Util.eAction.RenewActivate
             End If
 
             If activationSuccess = False Then
-                If Util.ActTask = 7 Then
+                If Util.ActTask = Util.eAction.DeactivateActivate Then
                     activationSuccess = EMSAct.Activate.DeactivateActivate(Util.EID)
                     If activationSuccess = False Then
                         Me.Visible = False
                         MessageBox.Show("License is activated on another computer, locking code " & Util.ActivatedLockingCode & ".", "Activation Error", MessageBoxButtons.OK, MessageBoxIcon.Error)
                         Me.Visible = True
                     End If
-                ElseIf Util.ActTask = 8 Then
+                ElseIf Util.ActTask = Util.eAction.RenewActivate Then
                     activationSuccess = EMSAct.Activate.RenewActivate(Util.EID)
                 End If
 

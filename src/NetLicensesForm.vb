@@ -16,7 +16,7 @@ Public Class NetLicensesForm
 
         ' ActTask selects the mode; the header text, window title and helper labels are set to
         ' match it, and any other value leaves the designer defaults.
-        If ActTask = 2 Then
+        If ActTask = eAction.Revoke Then
             Me.Text = "Deactivate " & Me.Text
             DataGridView1.Columns("Check").HeaderText = "Deactivate"
             CheckBox1.Text = "Deactivate All"
@@ -24,7 +24,7 @@ Public Class NetLicensesForm
             Label2.Visible = False
             Label3.Visible = False
 
-        ElseIf ActTask = 3 Then
+        ElseIf ActTask = eAction.Renew Then
             Me.Text = "Renew " & Me.Text
             DataGridView1.Columns("Check").HeaderText = "Renew"
             CheckBox1.Visible = False
@@ -32,7 +32,7 @@ Public Class NetLicensesForm
             Label3.Visible = True
             Label2.Text = " Licenses that will expire in less than 30 days can be renewed.  However if the Activation Key"
             Label3.Text = " for the Feature/Version has a Fixed End Date, the license cannot be renewed past that date."
-        ElseIf ActTask = 9 Then
+        ElseIf ActTask = eAction.Renewed Then
             Me.Text = "Renewed " & Me.Text
             DataGridView1.Columns("Check").HeaderText = "Renewed"
             CheckBox1.Visible = False
@@ -85,7 +85,7 @@ Public Class NetLicensesForm
                             End If
                             ' nActtot counts rows added so far, so nActtot - 1 is the index of the
                             ' row just added; it only counts in modes 3 and 9.
-                            If ActTask = 3 Then
+                            If ActTask = eAction.Renew Then
                                 nActtot = nActtot + 1
                                 ' A row is locked against renewal when it has 30 or more days
                                 ' left, already ends on its fixed end date, has a fixed end date
@@ -109,7 +109,7 @@ Public Class NetLicensesForm
                                 Else
                                     CheckBox1.Enabled = True
                                 End If
-                            ElseIf ActTask = 9 Then
+                            ElseIf ActTask = eAction.Renewed Then
                                 nActtot = nActtot + 1
                                 ' In review mode every row is read-only and the box only reports
                                 ' the Renewed flag.
@@ -131,7 +131,7 @@ Public Class NetLicensesForm
 
         Next
         ' If every row was locked, there is nothing to renew and OK stays disabled.
-        If ActTask = 3 AndAlso nActtot = nReneot Then
+        If ActTask = eAction.Renew AndAlso nActtot = nReneot Then
             butOK.Enabled = False
         End If
 
@@ -156,11 +156,11 @@ Public Class NetLicensesForm
     Private Sub butOK_Click(sender As Object, e As EventArgs) Handles butOK.Click
         ' Row i maps to Activations(i + 1), so this relies on rows having been added in
         ' Activations order with one row per activation.
-        If ActTask = 2 Then
+        If ActTask = eAction.Revoke Then
             For i = 0 To DataGridView1.RowCount - 1
                 Activations(i + 1).Revoke = CBool(DataGridView1.Item("Check", i).Value)
             Next
-        ElseIf ActTask = 3 Then
+        ElseIf ActTask = eAction.Renew Then
             For i = 0 To DataGridView1.RowCount - 1
                 ' Locked rows are skipped, so their Renew flag keeps whatever value it had before.
                 If DataGridView1.Rows(i).ReadOnly = False Then
@@ -179,13 +179,13 @@ Public Class NetLicensesForm
     Private Sub butCancel_Click(sender As Object, e As EventArgs) Handles butCancel.Click
         ' The warning is shown at most once, and only if at least one row was ticked.
         For i = 0 To DataGridView1.RowCount - 1
-            If ActTask = 2 Then
+            If ActTask = eAction.Revoke Then
                 If DataGridView1.Item("Check", i).Value = True Then
                     Dim msg As String = "You have chosen to cancel the Deactivation(s)."
                     MessageBox.Show(msg, "License Deactivation", MessageBoxButtons.OK, MessageBoxIcon.Warning)
                     Exit For
                 End If
-            ElseIf ActTask = 3 Then
+            ElseIf ActTask = eAction.Renew Then
                 If DataGridView1.Item("Check", i).Value = True Then
                     Dim msg As String = "You have chosen to cancel the Renewal(s)."
                     MessageBox.Show(msg, "License Renewal", MessageBoxButtons.OK, MessageBoxIcon.Warning)
@@ -219,7 +219,7 @@ Public Class NetLicensesForm
     ''' </summary>
     Public Function FeatureVersionCheck() As Boolean
         FeatureVersionCheck = True
-        If ActTask = 2 Then
+        If ActTask = eAction.Revoke Then
             For i = 0 To DataGridView1.RowCount - 1
                 If DataGridView1.Item("Check", i).Value = True Then
                     For j = 0 To DataGridView1.RowCount - 1

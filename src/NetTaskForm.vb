@@ -13,13 +13,13 @@ Public Class NetTaskForm
     ''' </summary>
     Private Sub butOK_Click(sender As Object, e As EventArgs) Handles butOK.Click
         If butActivate.Checked Then
-            Util.ActTask = 1
+            Util.ActTask = Util.eAction.Activate
         End If
         If butDeactivate.Checked Then
-            Util.ActTask = 2
+            Util.ActTask = Util.eAction.Revoke
         End If
         If butRenew.Checked Then
-            Util.ActTask = 3
+            Util.ActTask = Util.eAction.Renew
         End If
         ' The server check runs on the UI thread, so the form waits for it.
         Me.Cursor = Cursors.WaitCursor
@@ -29,7 +29,7 @@ Public Class NetTaskForm
     End Sub
 
     Private Sub butCancel_Click(sender As Object, e As EventArgs) Handles butCancel.Click
-        Util.ActTask = 99
+        Util.ActTask = Util.eAction.DoNothing
         Me.Close()
     End Sub
 End Class

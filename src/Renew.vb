@@ -18,17 +18,17 @@ Module Renew
         If ActLicenseType = "Standalone" Then
             'Standalone Licenses
             Select Case ActTask
-                Case 3 'License Renewal
+                Case eAction.Renew 'License Renewal
                     RenewLicense = RenewStandaloneLicense()
-                Case 8 'Product Renewal
+                Case eAction.RenewActivate 'Product Renewal
                     RenewLicense = RenewStandaloneProduct()
             End Select
         ElseIf ActLicenseType = "Network" Then
             'Network Licenses
             Select Case ActTask
-                Case 3 'License Renewal
+                Case eAction.Renew 'License Renewal
                     RenewLicense = RenewNetworkLicense()
-                Case 8 'Product Renewal
+                Case eAction.RenewActivate 'Product Renewal
                     RenewLicense = RenewNetworkProduct()
             End Select
         End If
@@ -261,7 +261,7 @@ Module Renew
             Next
             ' ActTask is set to 9 before the same form class is shown again, so anything reading
             ' ActTask from then on sees 9 instead of 3.
-            ActTask = 9
+            ActTask = eAction.Renewed
             'Need to display a form to show all networks licenses
             Dim f3 As NetLicensesForm = New NetLicensesForm()
             f3.ShowDialog()
