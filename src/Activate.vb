@@ -120,7 +120,7 @@ Module Activate
                         Dim AttID As XmlNode = Attn.SelectSingleNode("associatedAttribute")
                         Dim Att As XmlNode = Attn.SelectSingleNode("attribute")
                         If AttID.InnerText.Equals("") = False Then
-                            Attval = getLockCode(Att.SelectSingleNode("attributeValue").InnerText.ToString)
+                            Attval = getLockCode(Att.SelectSingleNode("attributeValue").InnerText)
                             If Attval.Equals("") = False Then
                                 getMachineInfo()
                                 AttID.SelectSingleNode("attributeValue").InnerText = Attval

@@ -105,7 +105,7 @@ Module Deactivate
         Dim RID As String = ""
         ' This is a 7001-byte placeholder buffer. createSARevocationTicket replaces it with the
         ' ticket decoded from the server reply.
-        Dim permissionTicket(7000) As Byte
+        Dim permissionTicket(MAX_PERMISSION_TKT_LEN) As Byte
 
         Try
             ' An empty EID falls back to the value saved in the application settings under the
@@ -131,7 +131,7 @@ Module Deactivate
                 Return False
             End If
 
-            Dim revocationTicket(7000) As Byte
+            Dim revocationTicket(MAX_REVOCATION_TKT_LEN) As Byte
             ' Revocation output is written into revocationTicket. A false result means the RMS
             ' core raised a licence error, which has already been reported.
             If Not performRevocation(permissionTicket, revocationTicket) Then
@@ -384,7 +384,7 @@ Module Deactivate
             End If
 
             Dim RID As String = ""
-            Dim permissionTicket(7000) As Byte
+            Dim permissionTicket(MAX_PERMISSION_TKT_LEN) As Byte
 
             ' Errors are reported inside this call rather than returned. An empty RID afterwards
             ' is the only sign that the request failed.
@@ -393,7 +393,7 @@ Module Deactivate
                 Return False
             End If
 
-            Dim revocationTicket(7000) As Byte
+            Dim revocationTicket(MAX_REVOCATION_TKT_LEN) As Byte
             If performRevocation(permissionTicket, revocationTicket) = False Then
                 Return False
             End If
@@ -558,7 +558,7 @@ Module Deactivate
             Else
                 permissionTicket = getPermissionTicketByRID(RID)
             End If
-            Dim revocationTicket(7000) As Byte
+            Dim revocationTicket(MAX_REVOCATION_TKT_LEN) As Byte
             Return performRevocation(permissionTicket, revocationTicket) AndAlso uploadRevocation(RID, revocationTicket)
         Catch ex As EMSException
             ' Nothing pending for this key: the server's refusal is not reported.

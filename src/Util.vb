@@ -498,7 +498,7 @@ Module Util
             If getXML Then
                 Return xmlNode.Item(0).InnerXml
             Else
-                Return xmlNode.Item(0).InnerText.ToString
+                Return xmlNode.Item(0).InnerText
             End If
         Else
             Return ""
@@ -899,7 +899,7 @@ Module Util
         Try
 
             'First get the computer name
-            lockingSelectorRequired = CInt("&H" & "08")
+            lockingSelectorRequired = &H8
             'initialize
             oneDK.VLSinitialize()
             oneDK.VLSinitMachineID(oneMachineID)
@@ -912,7 +912,7 @@ Module Util
             'End the computername retrieval
 
             'Now get the IP address
-            lockingSelectorRequired = CInt("&H" & "02")
+            lockingSelectorRequired = &H2
             'initialize
             oneDK.VLSinitialize()
             oneDK.VLSinitMachineID(oneMachineID)
@@ -992,7 +992,7 @@ Module Util
 
                 'get locking criteria, get locking code (Get the default locking criteria as well, if only default locking criteria is present.)
                 If Not associatedAttribute.InnerText.Equals("") Then
-                    oneEntitlement.lockingCriteria = attribute.SelectSingleNode("attributeValue").InnerText.ToString
+                    oneEntitlement.lockingCriteria = attribute.SelectSingleNode("attributeValue").InnerText
                     lockingCode = getLockCode(oneEntitlement.lockingCriteria)
 
                     If lockingCode = "" Then
@@ -1033,7 +1033,7 @@ Module Util
 
             For Each node As System.Xml.XmlNode In xmlNodes
                 ' Only activations whose activationState is "2" are fetched in full.
-                If node.SelectSingleNode("activationState").InnerText.ToString = "2" Then
+                If node.SelectSingleNode("activationState").InnerText = "2" Then
                     Dim aid As String = node.SelectSingleNode("aid").InnerText
                     Dim xmlAct As New System.Xml.XmlDocument
                     xmlAct = emsWrapper.getActivationByAid(token, aid)
@@ -1053,8 +1053,8 @@ Module Util
                             For Each xmlLicenseAttributeNode As System.Xml.XmlElement In xmlLicenseNodes.Item(0).ChildNodes
                                 Dim associatedAttribute As System.Xml.XmlNode = xmlLicenseAttributeNode.SelectSingleNode("associatedAttribute")
                                 If Not associatedAttribute.InnerText.Equals("") Then
-                                    If associatedAttribute.SelectSingleNode("attributeName").InnerText.ToString = lockingAttribute Then
-                                        ActivatedLockingCode = associatedAttribute.SelectSingleNode("attributeValue").InnerText.ToString
+                                    If associatedAttribute.SelectSingleNode("attributeName").InnerText = lockingAttribute Then
+                                        ActivatedLockingCode = associatedAttribute.SelectSingleNode("attributeValue").InnerText
                                         ' Activations locked to other machines are skipped, e.g.
                                         ' matches of 1 and 2 units on this machine give
                                         ' quantityActivated 3.
@@ -1233,9 +1233,9 @@ Module Util
         serverNotFound = False
         If ActLicenseType <> "Standalone" Then
             Try
-                Dim serverHost As String = New StringBuilder("localhost").ToString
+                Dim serverHost As String = "localhost"
 
-                Obj_RMSDKCore.VLSerrorHandle(0)
+                Obj_RMSDKCore.VLSerrorHandle(VLS_OFF)
 
 
                 If Obj_RMSDKCore.VLSinitialize() = 0 Then
