@@ -16,7 +16,7 @@ Public Class MainForm
     Public myIcon As Icon
 
 
-    Public Sub ActivationForm_Load(sender As Object, e As EventArgs) Handles MyBase.Load
+    Public Sub MainForm_Load(sender As Object, e As EventArgs) Handles MyBase.Load
 
         Try
             Util.Initialize()
@@ -255,7 +255,7 @@ Public Class MainForm
         btnActivation.Visible = True
         textBoxEid.Text = ""
     End Sub
-    Private Sub butClose_Click(sender As Object, e As EventArgs) Handles btnClose.Click, btnCloseSA.Click
+    Private Sub btnClose_Click(sender As Object, e As EventArgs) Handles btnClose.Click, btnCloseSA.Click
         CloseMe()
     End Sub
 

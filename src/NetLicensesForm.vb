@@ -136,7 +136,7 @@ Public Class NetLicensesForm
         End If
 
     End Sub
-    Private Sub NetworkForm_FormClosing(sender As Object, e As FormClosingEventArgs) Handles Me.FormClosing
+    Private Sub NetLicensesForm_FormClosing(sender As Object, e As FormClosingEventArgs) Handles Me.FormClosing
         ' Any close but OK's, the window's close button included, drops the choices as Cancel does.
         If Me.DialogResult <> DialogResult.OK Then
             For i = 0 To DataGridView1.RowCount - 1
