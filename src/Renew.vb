@@ -50,27 +50,27 @@ Module Renew
             End If
 
             'Get the activation ID associated with this EID
-            Dim retString As String
-            retString = authenticate(EID)
+            Dim entId As String
+            entId = authenticate(EID)
             ' authenticate gives an empty string when it fails; otherwise the text is parsed as an
             ' Integer just below, and a non-numeric value throws and is caught by the generic
             ' handler.
-            If retString.Equals("") Then
+            If entId.Equals("") Then
                 Return False
             End If
-            Dim NewStuff As XmlDocument = New XmlDocument()
+            Dim entitlementDoc As XmlDocument = New XmlDocument()
 
             'Get the entitlement details of this EID
             'This is done to get the line item ID of this EID
-            NewStuff = emsWrapper.getEntitlementDetailsById(token, True, Integer.Parse(retString))
+            entitlementDoc = emsWrapper.getEntitlementDetailsById(token, True, Integer.Parse(entId))
             ' Any reply whose stat node is not exactly "ok" ends the renewal, with no message
             ' shown.
-            If Not readXMLNode(NewStuff, "stat", False).Equals("ok") Then
+            If Not readXMLNode(entitlementDoc, "stat", False).Equals("ok") Then
                 Return False
             End If
             ' Only the exact text "false" blocks renewal; any other value of activationAllowed
             ' goes on.
-            If readXMLNode(NewStuff, "activationAllowed", False) = "false" Then
+            If readXMLNode(entitlementDoc, "activationAllowed", False) = "false" Then
                 Return False
             Else
                 ' The shared entitlement is reinitialised and given this EID before
@@ -79,11 +79,11 @@ Module Renew
                 oneEntitlement.initialize()
                 oneEntitlement.EID = EID
                 'Get the Line Item ID and other entitlement details
-                If GetLineItemInfo(retString, NewStuff, oneEntitlement) = False Then
+                If GetLineItemInfo(entId, entitlementDoc, oneEntitlement) = False Then
                     Return False
                 End If
                 'Get the list of activations associated with this EID
-                getActivationsForEID(retString, NewStuff, oneEntitlement)
+                getActivationsForEID(entId, entitlementDoc, oneEntitlement)
             End If
 
             ' The new end date is one year from today. If the current end date is already at or
@@ -102,18 +102,18 @@ Module Renew
                 Return False
             End If
 
-            Dim newStuff2 As XmlDocument = New XmlDocument()
+            Dim renewDoc As XmlDocument = New XmlDocument()
             ' The line item is renewed by its numeric ID; a LineItemId that is not numeric throws
             ' in Integer.Parse and ends in the generic handler.
-            newStuff2 = emsWrapper.renewLineItem(token, "true", False, tNewEndDate, Integer.Parse(oneEntitlement.LineItemId))
-            If Not readXMLNode(newStuff2, "stat", False).Equals("ok") Then
+            renewDoc = emsWrapper.renewLineItem(token, "true", False, tNewEndDate, Integer.Parse(oneEntitlement.LineItemId))
+            If Not readXMLNode(renewDoc, "stat", False).Equals("ok") Then
                 Return False
             End If
-            Dim newStuff3 As XmlDocument = New XmlDocument()
+            Dim renewedLicenseDoc As XmlDocument = New XmlDocument()
 
             'Get license file for specific activation
             'This requires you to specify the activation ID which is unique for every activation
-            newStuff3 = emsWrapper.getRenewedLicense(token, Activations(nAID).activationID)
+            renewedLicenseDoc = emsWrapper.getRenewedLicense(token, Activations(nAID).activationID)
 
             'Read the machine related information from the host machine
             getMachineInfo()
@@ -123,10 +123,10 @@ Module Renew
 
             ' The renewed licence carries its own activationId. If that text is not numeric, CInt
             ' throws and the handler returns False before the old licence file is deleted.
-            sid = readXMLNode(newStuff3, "activationId", False)
+            sid = readXMLNode(renewedLicenseDoc, "activationId", False)
             addCustomAttributeValues(token, CInt(sid))
 
-            License = readXMLNode(newStuff3, "licenseString", False)
+            License = readXMLNode(renewedLicenseDoc, "licenseString", False)
             ' Without a renewed licence string the old licence file is kept.
             If License = "" Then
                 Return False
@@ -164,11 +164,11 @@ Module Renew
 
         nAID = 0
 
-        ' entID receives the configured EID, but the loop below works from the Entitlements array
+        ' configEID receives the configured EID, but the loop below works from the Entitlements array
         ' and nEID instead.
-        Dim entID As String = ""
+        Dim configEID As String = ""
         'Get the EID from the configuration
-        readKeyInConfig("EID", entID)
+        readKeyInConfig("EID", configEID)
 
         ' With no entitlements loaded, the server pass is skipped and the form is still shown.
         If nEID > 0 Then
@@ -178,23 +178,23 @@ Module Renew
 
                 EID = Entitlements(i).EID
                 'Get the activation ID associated with this EID
-                Dim retString As String
-                retString = authenticate(EID)
+                Dim entId As String
+                entId = authenticate(EID)
                 ' An EID that fails authentication is skipped quietly, while a reply that is not
                 ' "ok" aborts the whole function with False.
-                If retString.Equals("") = False Then
+                If entId.Equals("") = False Then
                     'Get the entitlement details of this EID
                     'This is done to get the line item ID of this EID
-                    Dim NewStuff As XmlDocument = New XmlDocument()
-                    NewStuff = emsWrapper.getEntitlementDetailsById(token, True, Integer.Parse(retString))
-                    If readXMLNode(NewStuff, "stat", False).Equals("ok") Then
-                        If readXMLNode(NewStuff, "activationAllowed", False) = "false" Then
+                    Dim entitlementDoc As XmlDocument = New XmlDocument()
+                    entitlementDoc = emsWrapper.getEntitlementDetailsById(token, True, Integer.Parse(entId))
+                    If readXMLNode(entitlementDoc, "stat", False).Equals("ok") Then
+                        If readXMLNode(entitlementDoc, "activationAllowed", False) = "false" Then
                             ' An entitlement that does not allow activation is skipped, and the
                             ' loop moves on to the next one.
                             Continue For
                         Else
                             'Get the Line Item ID and other entitlement details
-                            If GetLineItemInfo(retString, NewStuff, Entitlements(i)) = False Then
+                            If GetLineItemInfo(entId, entitlementDoc, Entitlements(i)) = False Then
                                 Return False
                             End If
                             If ActLicenseType = "Network" Then
@@ -206,7 +206,7 @@ Module Renew
                                 End If
                             End If
                             'Get the list of activations associated with this EID
-                            getActivationsForEID(retString, NewStuff, Entitlements(i))
+                            getActivationsForEID(entId, entitlementDoc, Entitlements(i))
                         End If
                     Else
                         Return False
@@ -247,15 +247,15 @@ Module Renew
 
                 EID = Entitlements(i).EID
                 'Get the activation ID associated with this EID
-                Dim retString As String
-                retString = authenticate(EID)
-                If retString.Equals("") = False Then
+                Dim entId As String
+                entId = authenticate(EID)
+                If entId.Equals("") = False Then
                     'Get the entitlement details of this EID
                     'This is done to get the line item ID of this EID
-                    Dim NewStuff As XmlDocument = New XmlDocument()
-                    NewStuff = emsWrapper.getEntitlementDetailsById(token, True, Integer.Parse(retString))
+                    Dim entitlementDoc As XmlDocument = New XmlDocument()
+                    entitlementDoc = emsWrapper.getEntitlementDetailsById(token, True, Integer.Parse(entId))
                     'Get the Line Item ID and other entitlement details
-                    GetLineItemInfo(retString, NewStuff, Entitlements(i))
+                    GetLineItemInfo(entId, entitlementDoc, Entitlements(i))
                 End If
 
             Next
@@ -281,9 +281,9 @@ Module Renew
         Try
             EID = oneEntitlement.EID
             'Get the activation ID associated with this EID
-            Dim retString As String
-            retString = authenticate(EID)
-            If retString.Equals("") Then
+            Dim entId As String
+            entId = authenticate(EID)
+            If entId.Equals("") Then
                 Return False
             End If
             ' Same date rule as the standalone path: one year from today, refused if not later
@@ -300,16 +300,16 @@ Module Renew
                 Return False
             End If
 
-            Dim newStuff2 As XmlDocument = New XmlDocument()
-            newStuff2 = emsWrapper.renewLineItem(token, "true", False, tNewEndDate, Integer.Parse(oneEntitlement.LineItemId))
-            If Not readXMLNode(newStuff2, "stat", False).Equals("ok") Then
+            Dim renewDoc As XmlDocument = New XmlDocument()
+            renewDoc = emsWrapper.renewLineItem(token, "true", False, tNewEndDate, Integer.Parse(oneEntitlement.LineItemId))
+            If Not readXMLNode(renewDoc, "stat", False).Equals("ok") Then
                 Return False
             End If
-            Dim newStuff3 As XmlDocument = New XmlDocument()
+            Dim renewedLicenseDoc As XmlDocument = New XmlDocument()
             ' Unlike the standalone path, the renewed licence is fetched by the activation ID
             ' chosen in the form.
-            newStuff3 = emsWrapper.getRenewedLicense(token, oneActivation.activationID)
-            License = readXMLNode(newStuff3, "licenseString", False)
+            renewedLicenseDoc = emsWrapper.getRenewedLicense(token, oneActivation.activationID)
+            License = readXMLNode(renewedLicenseDoc, "licenseString", False)
             ' Without a renewed licence string the previous licence stays on the server.
             If License = "" Then
                 Return False
@@ -330,7 +330,7 @@ Module Renew
 
             ' Custom attributes are stored both under the chosen activation ID and under the
             ' activationId returned with the renewed licence.
-            Dim sid As String = readXMLNode(newStuff3, "activationId", False)
+            Dim sid As String = readXMLNode(renewedLicenseDoc, "activationId", False)
             addCustomAttributeValues(token, CInt(sid))
 
             Return True
@@ -351,9 +351,9 @@ Module Renew
         Try
             EID = oneEntitlement.EID
             'Get the activation ID associated with this EID
-            Dim retString As String
-            retString = authenticate(EID)
-            If retString.Equals("") Then
+            Dim entId As String
+            entId = authenticate(EID)
+            If entId.Equals("") Then
                 Return False
             End If
             ' Applies the same one-year rule, capped at the entitlement end date and refused when
@@ -369,9 +369,9 @@ Module Renew
                 Return False
             End If
 
-            Dim newStuff2 As XmlDocument = New XmlDocument()
-            newStuff2 = emsWrapper.renewLineItem(token, "true", False, tNewEndDate, Integer.Parse(oneEntitlement.LineItemId))
-            If Not readXMLNode(newStuff2, "stat", False).Equals("ok") Then
+            Dim renewDoc As XmlDocument = New XmlDocument()
+            renewDoc = emsWrapper.renewLineItem(token, "true", False, tNewEndDate, Integer.Parse(oneEntitlement.LineItemId))
+            If Not readXMLNode(renewDoc, "stat", False).Equals("ok") Then
                 Return False
             End If
             Return True
@@ -391,28 +391,28 @@ Module Renew
     Public Function RenewStandaloneProduct() As Boolean
         Try
             'Get the activation ID associated with this EID
-            Dim retString As String
-            retString = authenticate(EID)
-            If retString.Equals("") Then
+            Dim entId As String
+            entId = authenticate(EID)
+            If entId.Equals("") Then
                 Return False
             End If
-            Dim NewStuff As XmlDocument = New XmlDocument()
-            NewStuff = emsWrapper.getEntitlementDetailsById(token, True, Integer.Parse(retString))
-            If Not readXMLNode(NewStuff, "stat", False).Equals("ok") Then
+            Dim entitlementDoc As XmlDocument = New XmlDocument()
+            entitlementDoc = emsWrapper.getEntitlementDetailsById(token, True, Integer.Parse(entId))
+            If Not readXMLNode(entitlementDoc, "stat", False).Equals("ok") Then
                 Return False
             End If
-            If readXMLNode(NewStuff, "activationAllowed", False) = "false" Then
+            If readXMLNode(entitlementDoc, "activationAllowed", False) = "false" Then
                 Return False
             Else
                 oneEntitlement.initialize()
                 oneEntitlement.EID = EID
                 'Get the Line Item ID and other entitlement details
-                If GetLineItemInfo(retString, NewStuff, oneEntitlement) = False Then
+                If GetLineItemInfo(entId, entitlementDoc, oneEntitlement) = False Then
                     Return False
                 End If
                 ' Activations are loaded here although this path then renews only the line item
                 ' and writes no licence file.
-                getActivationsForEID(retString, NewStuff, oneEntitlement)
+                getActivationsForEID(entId, entitlementDoc, oneEntitlement)
             End If
 
             Dim tNewEndDate As DateTime = Date.Today().AddYears(1)
@@ -426,11 +426,11 @@ Module Renew
                 Return False
             End If
 
-            Dim newStuff2 As XmlDocument = New XmlDocument()
+            Dim renewDoc As XmlDocument = New XmlDocument()
             ' The product path ends once the line item is renewed, so the local licence file stays
             ' as it was.
-            newStuff2 = emsWrapper.renewLineItem(token, "true", False, tNewEndDate, Integer.Parse(oneEntitlement.LineItemId))
-            If Not readXMLNode(newStuff2, "stat", False).Equals("ok") Then
+            renewDoc = emsWrapper.renewLineItem(token, "true", False, tNewEndDate, Integer.Parse(oneEntitlement.LineItemId))
+            If Not readXMLNode(renewDoc, "stat", False).Equals("ok") Then
                 Return False
             End If
             Return True
@@ -448,22 +448,22 @@ Module Renew
         ' GetLineItemInfo fills it and renewNetProduct reads it.
         oneEntitlement.initialize()
         oneEntitlement.EID = EID
-        Dim retString As String
-        retString = authenticate(EID)
-        If retString.Equals("") Then
+        Dim entId As String
+        entId = authenticate(EID)
+        If entId.Equals("") Then
             Return False
         End If
-        Dim NewStuff As XmlDocument = New XmlDocument()
+        Dim entitlementDoc As XmlDocument = New XmlDocument()
         ' This function has no Try block of its own, so an exception from authenticate,
         ' Integer.Parse or GetLineItemInfo reaches the caller of RenewLicense.
-        NewStuff = emsWrapper.getEntitlementDetailsById(token, True, Integer.Parse(retString))
-        If Not readXMLNode(NewStuff, "stat", False).Equals("ok") Then
+        entitlementDoc = emsWrapper.getEntitlementDetailsById(token, True, Integer.Parse(entId))
+        If Not readXMLNode(entitlementDoc, "stat", False).Equals("ok") Then
             Return False
         End If
-        If readXMLNode(NewStuff, "activationAllowed", False) = "false" Then
+        If readXMLNode(entitlementDoc, "activationAllowed", False) = "false" Then
             Return False
         Else
-            If GetLineItemInfo(retString, NewStuff, oneEntitlement) = False Then
+            If GetLineItemInfo(entId, entitlementDoc, oneEntitlement) = False Then
                 Return False
             End If
             If ActLicenseType = "Network" Then
