@@ -24,11 +24,11 @@ Module Activate
             errorCode = 0
             ' firstCall is True only while authenticate runs for this key.
             firstCall = True
-            Dim sstat As String = authenticate(EID)
+            Dim entId As String = authenticate(EID)
             firstCall = False
             ' An empty result from authenticate means the key was not accepted; any other result
             ' is parsed as an integer entitlement id further down.
-            If sstat.Equals("") Then
+            If entId.Equals("") Then
                 Return False
             Else
                 CompleteRevocation()
@@ -48,14 +48,14 @@ Module Activate
                 newXMLDocument = New XmlDocument()
                 ' A non-numeric id from authenticate makes Integer.Parse throw, and the general
                 ' Catch turns that into False.
-                newXMLDocument = emsWrapper.getEntitlementDetailsById(token, True, Integer.Parse(sstat))
+                newXMLDocument = emsWrapper.getEntitlementDetailsById(token, True, Integer.Parse(entId))
 
                 Dim srval As String
                 srval = readXMLNode(newXMLDocument, "stat")
                 If srval.Equals("ok") Then
                     oneEntitlement.initialize()
-                    Dim gliRetn As Boolean = GetLineItemInfo(sstat, newXMLDocument, oneEntitlement)
-                    If gliRetn = False Then
+                    Dim lineItemRead As Boolean = GetLineItemInfo(entId, newXMLDocument, oneEntitlement)
+                    If lineItemRead = False Then
                         If lockingCode <> "" Then
                             MessageBox.Show(String.Format("Error reading line item for Activation", oneEntitlement.EMSProductName, _
                                                         oneEntitlement.EMSProductVersion), "License Activation", _
@@ -95,55 +95,55 @@ Module Activate
             End If
 
             'after all that, then actually do the activation
-            Dim aactRetXMLDocument As New XmlDocument
+            Dim activationDoc As New XmlDocument
             ' createActivation takes an array of line item ids; only the one line item found by
             ' GetLineItemInfo is activated.
             Dim lineItemIds(0) As Integer
             lineItemIds(0) = Integer.Parse(oneEntitlement.LineItemId)
-            aactRetXMLDocument = emsWrapper.createActivation(token, lineItemIds, True)
-            Dim aactRetXNL As XmlNodeList
+            activationDoc = emsWrapper.createActivation(token, lineItemIds, True)
+            Dim licensingAttributeNodes As XmlNodeList
 
             Dim aactval As String
-            aactval = readXMLNode(aactRetXMLDocument, "stat")
+            aactval = readXMLNode(activationDoc, "stat")
             If aactval.Equals("ok") Then
                 'add lock code here
-                aactRetXNL = aactRetXMLDocument.GetElementsByTagName("lineItemLicensingAttributes")
-                If aactRetXNL.Count = 0 Then
+                licensingAttributeNodes = activationDoc.GetElementsByTagName("lineItemLicensingAttributes")
+                If licensingAttributeNodes.Count = 0 Then
                     MessageBox.Show("Invalid activation string", "License Activation", MessageBoxButtons.OK, MessageBoxIcon.Error)
                     Return False
                 Else
-                    Dim Attval As String = ""
+                    Dim lockCode As String = ""
                     ' For each licensing attribute that has an associated attribute, the raw
                     ' attribute value is turned into a lock code and written into the associated
                     ' attribute's value.
-                    For Each Attn As XmlElement In aactRetXNL.Item(0).ChildNodes
-                        Dim AttID As XmlNode = Attn.SelectSingleNode("associatedAttribute")
-                        Dim Att As XmlNode = Attn.SelectSingleNode("attribute")
-                        If AttID.InnerText.Equals("") = False Then
-                            Attval = getLockCode(Att.SelectSingleNode("attributeValue").InnerText)
-                            If Attval.Equals("") = False Then
+                    For Each xmlLicenseAttributeNode As XmlElement In licensingAttributeNodes.Item(0).ChildNodes
+                        Dim associatedAttribute As XmlNode = xmlLicenseAttributeNode.SelectSingleNode("associatedAttribute")
+                        Dim attribute As XmlNode = xmlLicenseAttributeNode.SelectSingleNode("attribute")
+                        If associatedAttribute.InnerText.Equals("") = False Then
+                            lockCode = getLockCode(attribute.SelectSingleNode("attributeValue").InnerText)
+                            If lockCode.Equals("") = False Then
                                 getMachineInfo()
-                                AttID.SelectSingleNode("attributeValue").InnerText = Attval
+                                associatedAttribute.SelectSingleNode("attributeValue").InnerText = lockCode
                             End If
                         End If
                     Next
-                    ' Attval holds only the last lock code computed. If no attribute had an
+                    ' lockCode holds only the last lock code computed. If no attribute had an
                     ' associated attribute, or the last lookup came back empty, the activation
                     ' stops here.
-                    If Attval.Equals("") Then
+                    If lockCode.Equals("") Then
                         Return False
                     End If
                 End If
                 'go through activations and set quantity for chosen licensing types
-                Dim actRetXNL As XmlNodeList = aactRetXMLDocument.GetElementsByTagName("activations")
-                If actRetXNL.Count = 0 Then
+                Dim activationNodes As XmlNodeList = activationDoc.GetElementsByTagName("activations")
+                If activationNodes.Count = 0 Then
                     MessageBox.Show("Invalid activation string", "License Activation", MessageBoxButtons.OK, MessageBoxIcon.Error)
                     Return False
                 Else
                     ' Sets the seat count for each activation. Standalone always takes 1. A
                     ' network key with one seat left takes 1. ActTask 7 takes the full entitlement
                     ' quantity. Otherwise NetworkForm asks the user, and a result of "0" cancels.
-                    For Each actn As XmlElement In actRetXNL.Item(0).ChildNodes
+                    For Each actn As XmlElement In activationNodes.Item(0).ChildNodes
                         If ActLicenseType = "Standalone" Then
                             'must be only 1 license type (CPU) in SC. 
                             quantityChosen = 1
@@ -183,10 +183,10 @@ Module Activate
                 End If
 
                 'activation request for completeActivation is same as retrieved
-                ActString = aactRetXMLDocument.GetElementsByTagName("EMSResponse").Item(0).InnerXml
+                ActString = activationDoc.GetElementsByTagName("EMSResponse").Item(0).InnerXml
 
-                Dim iind As Integer = ActString.IndexOf("<stat>")
-                ActString = ActString.Substring(0, iind).Replace("null=""true""", "")
+                Dim statIndex As Integer = ActString.IndexOf("<stat>")
+                ActString = ActString.Substring(0, statIndex).Replace("null=""true""", "")
                 newXMLDocument = emsWrapper.completeActivation(token, ActString)
                 'add custom attributes here
                 addCustomAttributeValues(token, Activations(nAID).activationID)
@@ -351,27 +351,27 @@ Module Activate
     Public Function DeactivateActivate(ByVal EID As String) As Boolean
 
         'authenticate and get lineitem
-        Dim DAAsstat As String
-        Dim DAAsretXMLDocument As XmlDocument
+        Dim entId As String
+        Dim entitlementDoc As XmlDocument
         ' The function result starts as False and becomes True only after both the revoke and the
         ' new activation succeed.
         DeactivateActivate = False
-        DAAsstat = authenticate(EID)
-        If DAAsstat.Equals("") Then
+        entId = authenticate(EID)
+        If entId.Equals("") Then
             DeactivateActivate = False
         Else
-            Dim DAAGLIbool As Boolean
-            DAAsretXMLDocument = New XmlDocument()
-            DAAsretXMLDocument = emsWrapper.getEntitlementDetailsById(token, True, Integer.Parse(DAAsstat))
-            Dim DAAGLIval As String
-            DAAGLIval = readXMLNode(DAAsretXMLDocument, "stat")
-            If DAAGLIval.Equals("ok") Then
+            Dim lineItemRead As Boolean
+            entitlementDoc = New XmlDocument()
+            entitlementDoc = emsWrapper.getEntitlementDetailsById(token, True, Integer.Parse(entId))
+            Dim stat As String
+            stat = readXMLNode(entitlementDoc, "stat")
+            If stat.Equals("ok") Then
                 oneEntitlement.initialize()
-                DAAGLIbool = GetLineItemInfo(DAAsstat, DAAsretXMLDocument, oneEntitlement)
-                If DAAGLIbool Then
+                lineItemRead = GetLineItemInfo(entId, entitlementDoc, oneEntitlement)
+                If lineItemRead Then
                     'now get activations for the eid
                     ActivationError = True
-                    getActivationsForEID(DAAsstat, DAAsretXMLDocument, oneEntitlement)
+                    getActivationsForEID(entId, entitlementDoc, oneEntitlement)
                     ' nAID is read after getActivationsForEID. No activation means there is
                     ' nothing to redo, and more than one falls through; both return False.
                     If nAID = 0 Then
