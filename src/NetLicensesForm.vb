@@ -41,8 +41,8 @@ Public Class NetLicensesForm
         End If
         ' OK starts disabled and is only turned on by CellValueChanged once some row is ticked.
         butOK.Enabled = False
-        Dim nActtot As Integer = 0
-        Dim nReneot As Integer = 0
+        Dim nRows As Integer = 0
+        Dim nLockedRows As Integer = 0
         For i = 1 To nEID
             With Entitlements(i)
                 Dim found As Boolean = False
@@ -83,25 +83,25 @@ Public Class NetLicensesForm
                                 listitem(5) = False
                                 DataGridView1.Rows.Add(listitem)
                             End If
-                            ' nActtot counts rows added so far, so nActtot - 1 is the index of the
+                            ' nRows counts rows added so far, so nRows - 1 is the index of the
                             ' row just added; it only counts in modes 3 and 9.
                             If ActTask = eAction.Renew Then
-                                nActtot = nActtot + 1
+                                nRows = nRows + 1
                                 ' A row is locked against renewal when it has 30 or more days
                                 ' left, already ends on its fixed end date, has a fixed end date
                                 ' of today, or ends exactly one year from today. For example, a
                                 ' license ending 45 days from today is locked, while one ending in
                                 ' 10 days with a later fixed end date stays selectable.
                                 If (.endDate >= Today.AddDays(30)) Or (.endDate = .EIDendDate) Or (.EIDendDate = Today) Or (.endDate = System.DateTime.Today.AddYears(1)) Then
-                                    nReneot = nReneot + 1
-                                    DataGridView1.Rows(nActtot - 1).ReadOnly = True
-                                    DataGridView1.Rows(nActtot - 1).DefaultCellStyle.BackColor = Me.BackColor
-                                    DataGridView1.Rows(nActtot - 1).DefaultCellStyle.SelectionBackColor = Me.BackColor
-                                    DataGridView1.Rows(nActtot - 1).DefaultCellStyle.SelectionForeColor = System.Drawing.Color.Black
+                                    nLockedRows = nLockedRows + 1
+                                    DataGridView1.Rows(nRows - 1).ReadOnly = True
+                                    DataGridView1.Rows(nRows - 1).DefaultCellStyle.BackColor = Me.BackColor
+                                    DataGridView1.Rows(nRows - 1).DefaultCellStyle.SelectionBackColor = Me.BackColor
+                                    DataGridView1.Rows(nRows - 1).DefaultCellStyle.SelectionForeColor = System.Drawing.Color.Black
                                     ' The check cell is reached through CurrentCell; a flat style
                                     ' with its foreground set to the form colour hides the box on
                                     ' locked rows.
-                                    DataGridView1.CurrentCell = DataGridView1.Item(5, nActtot - 1)
+                                    DataGridView1.CurrentCell = DataGridView1.Item(5, nRows - 1)
                                     Dim cell As DataGridViewCheckBoxCell = DataGridView1.CurrentCell
                                     cell.Value = False
                                     cell.FlatStyle = FlatStyle.Flat
@@ -110,16 +110,16 @@ Public Class NetLicensesForm
                                     CheckBox1.Enabled = True
                                 End If
                             ElseIf ActTask = eAction.Renewed Then
-                                nActtot = nActtot + 1
+                                nRows = nRows + 1
                                 ' In review mode every row is read-only and the box only reports
                                 ' the Renewed flag.
                                 If Activations(j).Renewed = True Then
-                                    DataGridView1.Item("Check", nActtot - 1).Value = True
+                                    DataGridView1.Item("Check", nRows - 1).Value = True
                                 End If
-                                DataGridView1.Rows(nActtot - 1).ReadOnly = True
-                                DataGridView1.Rows(nActtot - 1).DefaultCellStyle.BackColor = Me.BackColor
-                                DataGridView1.Rows(nActtot - 1).DefaultCellStyle.SelectionBackColor = Me.BackColor
-                                DataGridView1.Rows(nActtot - 1).DefaultCellStyle.SelectionForeColor = System.Drawing.Color.Black
+                                DataGridView1.Rows(nRows - 1).ReadOnly = True
+                                DataGridView1.Rows(nRows - 1).DefaultCellStyle.BackColor = Me.BackColor
+                                DataGridView1.Rows(nRows - 1).DefaultCellStyle.SelectionBackColor = Me.BackColor
+                                DataGridView1.Rows(nRows - 1).DefaultCellStyle.SelectionForeColor = System.Drawing.Color.Black
                             End If
 
                         End If
@@ -131,7 +131,7 @@ Public Class NetLicensesForm
 
         Next
         ' If every row was locked, there is nothing to renew and OK stays disabled.
-        If ActTask = eAction.Renew AndAlso nActtot = nReneot Then
+        If ActTask = eAction.Renew AndAlso nRows = nLockedRows Then
             butOK.Enabled = False
         End If
 
