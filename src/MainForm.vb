@@ -148,8 +148,7 @@ Public Class MainForm
                 End If
             End If
 
-            Dim activationSuccess As Boolean = False
-            activationSuccess = EMSAct.Activate.DoActivation(Util.EID)
+            Dim activationSuccess As Boolean = EMSAct.Activate.DoActivation(Util.EID)
 
             ' Util.errorCode is read as DoActivation left it. Example: DoActivation returns False
             ' with code 831, so the task becomes 7, DeactivateActivate is tried, and if it also
@@ -284,8 +283,7 @@ Public Class MainForm
     ''' </summary>
     Friend Sub ReadFile(ByRef contents As String)
         Dim fileReader As StreamReader = New StreamReader(openFileDialog1.OpenFile())
-        Dim fileContents As String = fileReader.ReadToEnd()
-        contents = fileContents
+        contents = fileReader.ReadToEnd()
         fileReader.Close()
 
     End Sub
