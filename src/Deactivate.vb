@@ -174,14 +174,14 @@ Module Deactivate
             ' string is used. After an activation error, the licence string already held in
             ' Util.License is used instead.
             If Util.ActivationError = False Then
-                Dim appEID As String = Util.authenticate(EID)
-                If appEID.Equals("") Then Return False
+                Dim entId As String = Util.authenticate(EID)
+                If entId.Equals("") Then Return False
                 Dim xmlDoc As New Xml.XmlDocument
-                xmlDoc = emsWrapper.getEntitlementDetailsById(token, True, Integer.Parse(appEID))
+                xmlDoc = emsWrapper.getEntitlementDetailsById(token, True, Integer.Parse(entId))
                 If Util.readXMLNode(xmlDoc, "stat", False).Equals("ok") Then
                     oneEntitlement.initialize()
-                    If Util.GetLineItemInfo(appEID, xmlDoc, oneEntitlement) Then
-                        Util.getActivationsForEID(appEID, xmlDoc, oneEntitlement)
+                    If Util.GetLineItemInfo(entId, xmlDoc, oneEntitlement) Then
+                        Util.getActivationsForEID(entId, xmlDoc, oneEntitlement)
                         ' Activations is indexed from 1 here, so this is the first activation
                         ' found for the EID.
                         licString = Activations(1).licenseString
@@ -275,14 +275,14 @@ Module Deactivate
                 Next
                 If bFound = False Then
                     EID = Entitlements(i).EID
-                    Dim appEID As String = authenticate(EID)
-                    If appEID.Equals("") Then Continue For
+                    Dim entId As String = authenticate(EID)
+                    If entId.Equals("") Then Continue For
                     Dim xmlDoc As New Xml.XmlDocument
 
-                    xmlDoc = emsWrapper.getEntitlementDetailsById(Util.token, True, Integer.Parse(appEID))
+                    xmlDoc = emsWrapper.getEntitlementDetailsById(Util.token, True, Integer.Parse(entId))
                     If Util.readXMLNode(xmlDoc, "stat", False).Equals("ok") Then
                         ' Get license info which includes the version number
-                        If Util.GetLineItemInfo(appEID, xmlDoc, Entitlements(i)) = False Then
+                        If Util.GetLineItemInfo(entId, xmlDoc, Entitlements(i)) = False Then
                             Return False
                         End If
 
@@ -300,7 +300,7 @@ Module Deactivate
                     End If
 
                     ' Get activation info which has license string
-                    getActivationsForEID(appEID, xmlDoc, Entitlements(i))
+                    getActivationsForEID(entId, xmlDoc, Entitlements(i))
                 End If
             Next
 

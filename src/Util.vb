@@ -290,16 +290,16 @@ Module Util
     ''' </summary>
     Public Sub CheckVersionCompatibility()
         px = px + "<PASSWORD_PART_B>"
-        Dim eID_ As String = authenticate(EID)
+        Dim entId As String = authenticate(EID)
         ' authenticate returns "" both after a reported EMS error and when the reply has no entId.
-        If eID_.Equals("") Then
+        If entId.Equals("") Then
             ActTask = eAction.DoNothing
             Return
         End If
         Dim xmlDoc As New System.Xml.XmlDocument
         ' Integer.Parse throws FormatException on a non-numeric entitlement id; nothing here
         ' catches it.
-        xmlDoc = emsWrapper.getEntitlementDetailsById(token, True, Integer.Parse(eID_))
+        xmlDoc = emsWrapper.getEntitlementDetailsById(token, True, Integer.Parse(entId))
         If readXMLNode(xmlDoc, "stat", False).Equals("ok") Then
             oneEntitlement.initialize()
             If GetLicenseModelInfo(xmlDoc, oneEntitlement) = False Then
@@ -349,10 +349,10 @@ Module Util
                         End If
                         ActTask = eAction.DoNothing
                     Else
-                        Dim eID_ As String = authenticate(EID)
+                        Dim entId As String = authenticate(EID)
                         ' A failed login removes both the license file and the EID entry, so the
                         ' next run finds no file and goes to activation.
-                        If eID_.Equals("") Then
+                        If entId.Equals("") Then
                             ActTask = eAction.DoNothing
                             File.Delete(LicStoragePath)
                             removeKeyInConfig("EID")
@@ -360,12 +360,12 @@ Module Util
                         End If
 
                         Dim xmlDoc As New System.Xml.XmlDocument
-                        xmlDoc = emsWrapper.getEntitlementDetailsById(token, True, Integer.Parse(eID_))
+                        xmlDoc = emsWrapper.getEntitlementDetailsById(token, True, Integer.Parse(entId))
                         If readXMLNode(xmlDoc, "stat", False).Equals("ok") Then
                             oneEntitlement.initialize()
                             ' GetLineItemInfo also computes lockingCode; if it fails, or stat
                             ' isn't "ok", no branch below sets ActTask.
-                            If GetLineItemInfo(eID_, xmlDoc, oneEntitlement) Then
+                            If GetLineItemInfo(entId, xmlDoc, oneEntitlement) Then
                                 ' A trial license is never offered renewal and goes straight to
                                 ' deactivation.
                                 If oneEntitlement.trial Then
@@ -776,7 +776,7 @@ Module Util
     ''' </summary>
     Public Sub ReadAppSettings(ByVal key As String)
         Try
-            Dim eID_ As String
+            Dim entId As String
 
             'Get the AppSettings collection.
             Dim appSettings As NameValueCollection = ConfigurationManager.AppSettings
@@ -789,14 +789,14 @@ Module Util
                 If appSettings.GetKey(i) <> key Then
                     If Mid(appSettings.GetKey(i), 1, 3) = key Then
                         'Try authentication to get fresh sessionid , token
-                        eID_ = authenticate(appSettings(i))
-                        If Not eID_.Equals("") Then
+                        entId = authenticate(appSettings(i))
+                        If Not entId.Equals("") Then
                             'Try getEntitlementByID to get fresh entitlement information
                             Dim xmlEnt As New System.Xml.XmlDocument
                             ' A non-numeric entId (FormatException) or an EMS exception here isn't
                             ' caught by the configuration handler below and propagates to the
                             ' caller.
-                            xmlEnt = emsWrapper.getEntitlementDetailsById(token, True, Integer.Parse(eID_))
+                            xmlEnt = emsWrapper.getEntitlementDetailsById(token, True, Integer.Parse(entId))
                             If readXMLNode(xmlEnt, "stat", False).Equals("ok") Then
                                 If readXMLNode(xmlEnt, "activationAllowed", False) = "true" Then
                                     'Increment Number of EIDs
